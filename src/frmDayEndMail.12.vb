@@ -107,6 +107,8 @@ Partial Public Class frmDayEndMail
             ServerDetails.ShowDialog()
         Loop
 
+        mFileDir = My.Application.Info.DirectoryPath & "\ErrLog"
+        If Not (System.IO.Directory.Exists(mFileDir)) Then System.IO.Directory.CreateDirectory(mFileDir)
         Try
             ' With no connection the error is logged and the program ends at startup.
             If Not CheckForInternetConnection() Then
@@ -117,8 +119,6 @@ Partial Public Class frmDayEndMail
         End Try
 
         Try
-            mFileDir = My.Application.Info.DirectoryPath & "\ErrLog"
-            If Not (System.IO.Directory.Exists(mFileDir)) Then System.IO.Directory.CreateDirectory(mFileDir)
             If Connect() Then
                 ' Sender.txt holds sender, password and mail host, one per line in that order.
                 Dim mFileReader As System.IO.StreamReader = My. _

@@ -26,7 +26,7 @@ Partial Public Class frmDayEndMail
         mReader = gda.GetRecords(mStrsql)
         If mReader.HasRows Then
             Do While mReader.Read
-                mEvmeriaSale = mReader("Saleamt")
+                mApolloSale = mReader("Saleamt")
                 ' The first query assigns rather than adds, so each run starts the total afresh;
                 ' the next two queries add to it.
                 mTotSale = mReader("Saleamt")

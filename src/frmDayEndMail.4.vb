@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports Microsoft.SqlServer.Server
 Imports System.Data
 Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form

@@ -171,19 +171,19 @@ Partial Public Class frmDayEndMail
         'Create a new instance of the System.Web.Mail.MailMessage class and create a reference to it called objmail
         Dim objMail As New System.Web.Mail.MailMessage
         lEmailTo = ""
-        For i = 0 To gSendSaleTo.Length - 1
-            If gSendSaleTo(i) = "" Then Exit For
-            lEmailTo = lEmailTo & "," & gSendSaleTo(i).ToString
-        Next
-        ' This drops the leading comma. With no recipients the string is empty and Substring
-        ' throws here, outside the Try, so no log is written.
-        lEmailTo = lEmailTo.Substring(1)
-        If lEmailTo.Substring(Len(lEmailTo) - 1) = "," Then
-            lEmailTo = lEmailTo.Substring(0, Len(lEmailTo) - 1)
-        ElseIf lEmailTo.Substring(0, 1) = "," Then
-            lEmailTo = lEmailTo.Substring(1, Len(lEmailTo) - 1)
-        End If
         Try
+            For i = 0 To gSendSaleTo.Length - 1
+                If gSendSaleTo(i) = "" Then Exit For
+                lEmailTo = lEmailTo & "," & gSendSaleTo(i).ToString
+            Next
+            ' This drops the leading comma. With no recipients the string is empty and Substring
+            ' throws, so the Catch logs it and returns False.
+            lEmailTo = lEmailTo.Substring(1)
+            If lEmailTo.Substring(Len(lEmailTo) - 1) = "," Then
+                lEmailTo = lEmailTo.Substring(0, Len(lEmailTo) - 1)
+            ElseIf lEmailTo.Substring(0, 1) = "," Then
+                lEmailTo = lEmailTo.Substring(1, Len(lEmailTo) - 1)
+            End If
             ' When the address check fails, the function returns False and writes no log.
             If ValidateEmailAddress(lEmailTo) Then
                 'ObjMail.Fields holds the CDO configuration used to connect to the SMTP server.
