@@ -1,0 +1,5 @@
+#!/bin/bash
+# Starts DayEndMail with its stand-ins, under Xvfb where there is no display.
+. "$(dirname "$0")/stubs/up.sh"
+cd "$out/app"
+if [ -z "$DISPLAY" ]; then exec xvfb-run -a mono DayEndMail.exe; else exec mono DayEndMail.exe; fi
