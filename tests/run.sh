@@ -1,0 +1,14 @@
+#!/bin/bash
+# Builds DayEndMail, its stand-ins and tests, starts the stand-ins and runs the tests under Xvfb.
+. "$(dirname "$0")/../stubs/up.sh"
+dotnet build -v q -nologo "$top/tests/DayEndMail.Tests.vbproj" -o "$out/app" > "$out/build.log" || { cat "$out/build.log"; exit 1; }
+cd "$out/app"
+set +e
+xvfb-run -a mono xunit.console.exe DayEndMail.Tests.dll -noshadow -xml "$out/results.xml" "$@"
+status=$?
+python3 - "$out/results.xml" <<'PY'
+import sys, xml.etree.ElementTree as ET
+a = ET.parse(sys.argv[1]).getroot().find("assembly")
+print(f"{a.get('passed')} passed, {int(a.get('failed')) + int(a.get('errors'))} failed")
+PY
+exit $status
