@@ -1,6 +1,6 @@
 #!/bin/bash
 # Sets up and starts the stand-ins that DayEndMail runs on here (sourced by start.sh and
-# tests/run.sh): Mono and Xvfb from Debian, smtp.gmail.com and www.google.com pointed at
+# tests/run.sh): Mono, Xvfb and a window manager from Debian, smtp.gmail.com and www.google.com pointed at
 # 127.0.0.1, a certificate for the SMTP stand-in that Mono trusts, the stand-in servers
 # (SQL Server on 1433, SMTP on 25 and 587, the internet check's page on 80), a plain process
 # named Outlook, and the Office stand-ins built beside the program in out/app.
@@ -9,11 +9,11 @@ top=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 out=$top/out
 export MAILBOX=${MAILBOX:-$out/mailbox}
 mkdir -p "$out" "$MAILBOX"
-if ! command -v xvfb-run >/dev/null || [ ! -f /usr/lib/mono/4.5/Facades/netstandard.dll ] || [ ! -f /usr/lib/mono/4.5/System.Web.dll ]; then
+if ! command -v openbox >/dev/null || ! command -v xdotool >/dev/null || [ ! -f /usr/lib/mono/4.5/Facades/netstandard.dll ] || [ ! -f /usr/lib/mono/4.5/System.Web.dll ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq --no-install-recommends mono-devel mono-runtime \
     libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil libmono-system-web4.0-cil \
-    ca-certificates-mono xvfb xauth openssl >/dev/null
+    ca-certificates-mono xvfb xauth xdotool openbox openssl >/dev/null
 fi
 grep -q "smtp.gmail.com" /etc/hosts || echo "127.0.0.1 smtp.gmail.com www.google.com" >> /etc/hosts
 if [ ! -f "$out/smtp.crt" ]; then
@@ -33,3 +33,7 @@ if ! pgrep -x Outlook >/dev/null; then
   nohup "$out/Outlook" infinity >/dev/null 2>&1 &
 fi
 export MONO_IOMAP=all
+# Runs a Mono program under Xvfb with a window manager, so that a form can be minimised.
+on_display() {
+  xvfb-run -a sh -c 'openbox >/dev/null 2>&1 & sleep 1; exec mono "$@"' mono "$@"
+}

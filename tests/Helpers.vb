@@ -73,9 +73,17 @@ Public Module Helpers
     Public Function NewForm() As frmDayEndMail
         Dim lForm As New frmDayEndMail
         lForm.Show()
-        Application.DoEvents()
+        Settle()
         Return lForm
     End Function
+
+    ' Lets the window system answer what the form asked of it.
+    Public Sub Settle()
+        For i = 1 To 10
+            Application.DoEvents()
+            Threading.Thread.Sleep(30)
+        Next
+    End Sub
 
     Public Function GetField(lObject As Object, lName As String) As Object
         Return lObject.GetType().GetField(lName, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(lObject)
