@@ -146,9 +146,9 @@ Partial Public Class frmDayEndMail
                 Next
             End If
             Dim smtp As New System.Net.Mail.SmtpClient("smtp.gmail.com") ' change if you are using different smtp server
-            ' This must come before Credentials. Setting UseDefaultCredentials to True replaces
-            ' Credentials, so the account set on the next lines is the one used.
-            smtp.UseDefaultCredentials = True
+            ' Default credentials stay off (Mono's SmtpClient refuses to send with them), so the
+            ' account set on the next lines signs in.
+            smtp.UseDefaultCredentials = False
             smtp.EnableSsl = True
             smtp.Credentials = New System.Net.NetworkCredential(mSendFrom, mSendPwd)
             ' With EnableSsl, port 587 upgrades the connection with STARTTLS.

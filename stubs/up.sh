@@ -25,7 +25,7 @@ dotnet build -v q -nologo "$top/src/DayEndMail.vbproj" -o "$out/app" >/dev/null
 dotnet build -v q -nologo "$top/stubs/Office/Office.vbproj" -o "$out/app" >/dev/null
 if ! (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   dotnet build -v q -nologo "$top/stubs/Servers/Servers.vbproj" -o "$out/servers" >/dev/null
-  nohup dotnet "$out/servers/Servers.dll" "$MAILBOX" "$out/smtp.crt" "$out/smtp.key" "$out/DayEnd.db" "$top/src/Schema.sql" > "$out/servers.log" 2>&1 &
+  OPENSSL_CONF="$top/stubs/Servers/openssl.cnf" nohup dotnet "$out/servers/Servers.dll" "$MAILBOX" "$out/smtp.crt" "$out/smtp.key" "$out/DayEnd.db" "$top/src/Schema.sql" > "$out/servers.log" 2>&1 &
   for i in $(seq 50); do grep -q ready "$out/servers.log" && break; sleep 0.2; done
 fi
 if ! pgrep -x Outlook >/dev/null; then

@@ -4,7 +4,8 @@
 dotnet build -v q -nologo "$top/tests/DayEndMail.Tests.vbproj" -o "$out/app" > "$out/build.log" || { cat "$out/build.log"; exit 1; }
 cd "$out/app"
 set +e
-on_display xunit.console.exe DayEndMail.Tests.dll -noshadow -xml "$out/results.xml" "$@"
+rm -f "$out/results.xml"
+on_display xunit.console.exe DayEndMail.Tests.dll -noshadow -noappdomain -xml "$out/results.xml" "$@"
 status=$?
 python3 - "$out/results.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET

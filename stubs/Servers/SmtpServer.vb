@@ -35,7 +35,7 @@ Public Class SmtpServer
                 Case "STARTTLS"
                     lWriter.WriteLine("220 Ready to start TLS")
                     Dim lSsl As New SslStream(lStream)
-                    lSsl.AuthenticateAsServer(mCert)
+                    lSsl.AuthenticateAsServer(mCert, False, Security.Authentication.SslProtocols.Tls Or Security.Authentication.SslProtocols.Tls11 Or Security.Authentication.SslProtocols.Tls12, False)
                     lStream = lSsl
                     lReader = New StreamReader(lStream, Text.Encoding.Latin1)
                     lWriter = New StreamWriter(lStream, Text.Encoding.Latin1) With {.AutoFlush = True, .NewLine = vbCrLf}
