@@ -55,7 +55,7 @@ Partial Public Class frmDayEndMail
                             mdata(m, 3) = mdrECSHRead.Item("Batch").ToString()
                             ' The leading apostrophe makes Excel keep the date as text instead of
                             ' converting it. An empty expiry is written as an empty cell.
-                            mdata(m, 4) = IIf(mdrECSHRead.Item("Expiry").ToString.Trim = "", "", "'" + DateTime.Parse(mdrECSHRead.Item("Expiry")).ToString("dd-MMM-yyyy"))
+                            mdata(m, 4) = If(mdrECSHRead.Item("Expiry").ToString.Trim = "", "", "'" + DateTime.Parse(mdrECSHRead.Item("Expiry")).ToString("dd-MMM-yyyy"))
                             mdata(m, 5) = mdrECSHRead.Item("Scheme").ToString()
                             mdata(m, 6) = mdrECSHRead.Item("QScmPer").ToString()
                             mdata(m, 7) = mdrECSHRead.Item("QScmQty").ToString()

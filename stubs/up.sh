@@ -17,9 +17,10 @@ if ! command -v openbox >/dev/null || ! command -v xdotool >/dev/null || [ ! -f 
 fi
 grep -q "smtp.gmail.com" /etc/hosts || echo "127.0.0.1 smtp.gmail.com www.google.com" >> /etc/hosts
 if [ ! -f "$out/smtp.crt" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=smtp.gmail.com -keyout "$out/smtp.key" -out "$out/smtp.crt" \
-    -addext "subjectAltName=DNS:smtp.gmail.com,DNS:localhost,IP:127.0.0.1" -addext "basicConstraints=critical,CA:TRUE" 2>/dev/null
-  cert-sync --quiet "$out/smtp.crt"
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=smtp.gmail.com/O=DayEndMail stand-in $(date +%s)" -keyout "$out/smtp.key" -out "$out/smtp.crt" \
+    -addext "subjectAltName=DNS:smtp.gmail.com,DNS:localhost,DNS:127.0.0.1,IP:127.0.0.1" -addext "basicConstraints=critical,CA:TRUE" 2>/dev/null
+  cat /etc/ssl/certs/ca-certificates.crt "$out/smtp.crt" > "$out/trust.crt"
+  cert-sync --quiet "$out/trust.crt"
 fi
 dotnet build -v q -nologo "$top/src/DayEndMail.vbproj" -o "$out/app" >/dev/null
 dotnet build -v q -nologo "$top/stubs/Office/Office.vbproj" -o "$out/app" >/dev/null

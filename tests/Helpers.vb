@@ -136,7 +136,7 @@ Public Class Mail
             Dim i = lPart.IndexOf(vbCrLf & vbCrLf)
             If i < 0 Then Continue For
             Dim lHead = lPart.Substring(0, i), lData = lPart.Substring(i + 4)
-            Dim lBytes = If(lHead.Contains("base64"), Convert.FromBase64String(lData.Trim()), If(lHead.ToLower().Contains("quoted-printable"), QuotedPrintable(lData), Encoding.UTF8.GetBytes(lData)))
+            Dim lBytes = If(lHead.ToLower().Contains("base64"), Convert.FromBase64String(lData.Trim()), If(lHead.ToLower().Contains("quoted-printable"), QuotedPrintable(lData), Encoding.UTF8.GetBytes(lData)))
             Dim lName = Regex.Match(lHead, "name=""?([^"";\r\n]+)").Groups(1).Value
             If lName <> "" Then
                 Files(lName) = lBytes

@@ -6,10 +6,10 @@ cd "$out/app"
 set +e
 rm -f "$out/results.xml"
 on_display xunit.console.exe DayEndMail.Tests.dll -noshadow -noappdomain -xml "$out/results.xml" "$@"
-status=$?
 python3 - "$out/results.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET
 a = ET.parse(sys.argv[1]).getroot().find("assembly")
-print(f"{a.get('passed')} passed, {int(a.get('failed')) + int(a.get('errors'))} failed")
+failed = int(a.get('failed')) + int(a.get('errors'))
+print(f"{a.get('passed')} passed, {failed} failed")
+sys.exit(1 if failed or a.get('passed') == '0' else 0)
 PY
-exit $status
