@@ -9,11 +9,11 @@ top=$(cd "$(dirname "${BASH_SOURCE[0]}")/.." && pwd)
 out=$top/out
 export MAILBOX=${MAILBOX:-$out/mailbox}
 mkdir -p "$out" "$MAILBOX"
-if ! command -v openbox >/dev/null || ! command -v xdotool >/dev/null || [ ! -f /usr/lib/mono/4.5/Facades/netstandard.dll ] || [ ! -f /usr/lib/mono/4.5/System.Web.dll ]; then
+if ! command -v openbox >/dev/null || ! command -v sqlite3 >/dev/null || ! command -v xdotool >/dev/null || [ ! -f /usr/lib/mono/4.5/Facades/netstandard.dll ] || [ ! -f /usr/lib/mono/4.5/System.Web.dll ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq --no-install-recommends mono-devel mono-runtime \
     libmono-system-windows-forms4.0-cil libmono-system-data4.0-cil libmono-system-web4.0-cil \
-    ca-certificates-mono xvfb xauth xdotool openbox openssl >/dev/null
+    ca-certificates-mono xvfb xauth xdotool openbox openssl sqlite3 >/dev/null
 fi
 grep -q "smtp.gmail.com" /etc/hosts || echo "127.0.0.1 smtp.gmail.com www.google.com" >> /etc/hosts
 if [ ! -f "$out/smtp.crt" ]; then
