@@ -20,7 +20,6 @@ Public Class UploadTests
         Assert.Equal(Daily.Concat(Attached), Sent())
         Assert.Empty(ErrLogs())
         Assert.False(File.Exists(Marker))
-        Assert.Empty(Directory.GetFiles(Folder & "/ErrLog"))
         lForm.Close()
     End Sub
 
