@@ -11,8 +11,9 @@ Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form
 
     Private Sub frmDayEndMail_Activated(sender As Object, e As EventArgs) Handles Me.Activated
-        ' Minimizing here and calling the resize handler shows the tray balloon each time the form
-        ' is activated.
+        ' Minimizing here and calling the resize handler sends the form to the tray, with its
+        ' balloon, when it is first activated; the handler is then removed, so a restore stays.
+        RemoveHandler Me.Activated, AddressOf frmDayEndMail_Activated
         Me.WindowState = FormWindowState.Minimized
         frmStockMail_Resize(sender, e)
     End Sub

@@ -89,7 +89,7 @@ Partial Public Class frmDayEndMail
                         ' because Outlook separates recipients with semicolons.
                         objMsg.To = Replace(gSendSaleTo(i), ",", ";")
                     Else
-                        objMsg.CC = gSendSaleTo(i)
+                        objMsg.CC = objMsg.CC & gSendSaleTo(i) & ";"
                     End If
                 Next
             End If

@@ -81,9 +81,9 @@ Public Class StartUpTests
     Public Sub WindowAndTray()
         Reset("ELNOREL")
         Dim lForm = NewForm()
-        lForm.Hide()
         Run(lForm, "NotifyIcon_MouseDoubleClick", lForm.NotifyIcon, New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0))
-        Assert.True(lForm.Visible)
+        Settle()
+        Assert.Equal(FormWindowState.Normal, lForm.WindowState)
         lForm.NotifyIcon.BalloonTipText = ""
         lForm.btnMinimize.PerformClick()
         Settle()

@@ -24,7 +24,10 @@ Namespace Outlook
             If [To].Trim() = "" Then Throw New InvalidOperationException("There must be at least one name or contact group in the To, Cc, or Bcc box.")
             Using lMessage As New Net.Mail.MailMessage With {.From = New Net.Mail.MailAddress(Environment.UserName & "@localhost"), .Subject = Subject, .Body = Body}
                 lMessage.To.Add([To].Replace(";", ","))
-                If CC <> "" Then lMessage.CC.Add(CC.Replace(";", ","))
+                ' CC is one string of addresses separated by semicolons; empty entries are skipped.
+                For Each lCc In CC.Split(";"c).Where(Function(c) c.Trim() <> "")
+                    lMessage.CC.Add(lCc)
+                Next
                 For Each lFile In Attachments.Files
                     lMessage.Attachments.Add(New Net.Mail.Attachment(lFile))
                 Next
