@@ -34,6 +34,8 @@ if ! pgrep -x Outlook >/dev/null; then
   nohup "$out/Outlook" infinity >/dev/null 2>&1 &
 fi
 export MONO_IOMAP=all
+# The program runs in its users' culture, en-IN (dates read and written day first); Mono carries its data.
+export LANG=en_IN.UTF-8
 # Runs a Mono program under Xvfb with a window manager, so that a form can be minimised.
 on_display() {
   xvfb-run -a sh -c 'openbox >/dev/null 2>&1 & sleep 1; exec mono "$@"' mono "$@"

@@ -50,7 +50,7 @@ Public Class ReportTests
     Public Sub SchemeExpiryOfPeriodicSchemesEndingInTwoDays()
         Dim lSheet = Sheet("ListofScmExpiry.xlsx")
         Dim lEnds = Now.AddDays(2).ToString("dd-MMM-yyyy")
-        Assert.Equal({"1", "1", "Paracetamol", "B7", "5+1", "0", "0", "40", lEnds}, Row(lSheet, 8, 10).Where(Function(v, i) i <> 4))
+        Assert.Equal({"1", "1", "Paracetamol", "B7", "01-Dec-2027", "5+1", "0", "0", "40", lEnds}, Row(lSheet, 8, 10))
         Assert.Equal({"2", "2", "Cetirizine", "C1", "", "", "10", "2", "15", lEnds}, Row(lSheet, 9, 10))
         Assert.Equal({"ToTal", "55"}, {lSheet.Cell(10, 5).GetFormattedString(), lSheet.Cell(10, 9).GetFormattedString()})
         Assert.Equal("(Pune) Scheme Expiry As On " & Now.AddDays(2).ToString("dd-MMM-yy"), MailWith("ListofScmExpiry.xlsx").Header("Subject"))
