@@ -23,7 +23,8 @@ Partial Public Class frmDayEndMail
         Dim mdate As String = Now.AddDays(2).ToString("dd-MMM-yyyy")
         Try
 
-            ' Expiry is cut as MMYY into the text 01-MM-20YY. A blank or null expiry stays empty.
+            ' Expiry is cut as MMYY into the text 01-MM-20YY, read day first whatever the culture. A
+            ' blank or null expiry stays empty.
             mStrsql = "select f.Itemc,i.Barcode,i.name,f.Batch,case when isnull(f.Expiry,'')='' or f.Expiry is null then '' else '01-'+LEFT(f.Expiry,2) + '-20'+ RIGHT(f.Expiry,2) End as [Expiry] " & _
                         " ,case when f.scm1 >0 then convert(nvarchar,f.Scm1) + '+' + convert(nvarchar,f.Scm2) else '' End as [Scheme],convert(int,isnull(f.QScmPer,0)) as [QScmPer] " & _
                         " ,convert(int,isnull(f.QScmQty,0)) as [QScmQty],convert(int,isnull(f.BQty,0)) as [BQty] " & _
@@ -55,7 +56,7 @@ Partial Public Class frmDayEndMail
                             mdata(m, 3) = mdrECSHRead.Item("Batch").ToString()
                             ' The leading apostrophe makes Excel keep the date as text instead of
                             ' converting it. An empty expiry is written as an empty cell.
-                            mdata(m, 4) = If(mdrECSHRead.Item("Expiry").ToString.Trim = "", "", "'" + DateTime.Parse(mdrECSHRead.Item("Expiry")).ToString("dd-MMM-yyyy"))
+                            mdata(m, 4) = If(mdrECSHRead.Item("Expiry").ToString.Trim = "", "", "'" + DateTime.ParseExact(mdrECSHRead.Item("Expiry"), "dd-MM-yyyy", Globalization.CultureInfo.InvariantCulture).ToString("dd-MMM-yyyy"))
                             mdata(m, 5) = mdrECSHRead.Item("Scheme").ToString()
                             mdata(m, 6) = mdrECSHRead.Item("QScmPer").ToString()
                             mdata(m, 7) = mdrECSHRead.Item("QScmQty").ToString()
@@ -76,8 +77,8 @@ Partial Public Class frmDayEndMail
                         .range("A5:" & mCol & "5").merge()
                         .range("A6:" & mCol & "6").merge()
                         .range("A1:" & mCol & "1").value() = "Scheme Expiry for the Day " + mdate
-                        .range("A2:" & mCol & "2").value() = "Default Date  - " + WeekdayName(Weekday(System.DateTime.Now.Date, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.System) + " " + Format(Now, "dd-MMM-yy")
-                        .range("A3:" & mCol & "3").value() = "Generated Date  - " + WeekdayName(Weekday(System.DateTime.Now.Date, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.System) + " " + Now
+                        .range("A2:" & mCol & "2").value() = "Default Date  - " + WeekdayName(Weekday(System.DateTime.Now.Date, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) + " " + Format(Now, "dd-MMM-yy")
+                        .range("A3:" & mCol & "3").value() = "Generated Date  - " + WeekdayName(Weekday(System.DateTime.Now.Date, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) + " " + Now
                         .range("A4:" & mCol & "4").value() = "Stockist Name  - " & mCompname
                         .range("A5:" & mCol & "5").value() = "Phone - " & mCompPhn
 
@@ -123,15 +124,18 @@ Partial Public Class frmDayEndMail
                     End If
                     mFilename = schExp
                     mwBook.SaveAs(schExp)
-                    mwBook.Close(schExp)
+                    mwBook.Close(False)
                     mFilename = schExp
                     mexApp.quit()
                 End If
             End With
             mdrECSHRead.Close()
         Catch ex As Exception
-            ' Errors are only logged, and the method returns normally.
+            ' Errors are logged, Excel and the reader are closed, and the method returns normally.
             CreateTextFile("ErrlogScmExpiry.txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
+            If mdrECSHRead IsNot Nothing Then mdrECSHRead.Close()
         Finally
             fso = Nothing
             mwBook = Nothing

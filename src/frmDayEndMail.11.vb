@@ -64,9 +64,9 @@ Partial Public Class frmDayEndMail
 
                 While mCrdReader.Read
                     ' A total row is written before the first line of a new salesman, closing
-                    ' the previous block.
+                    ' the previous block; the first line of the day has no block before it.
                     If mSmanLast <> mCrdReader("SManCode").ToString Then
-                        If mCrdReader("SManCode").ToString <> mSMCode And mSMCode <> "" Then
+                        If mCrdReader("SManCode").ToString <> mSMCode And mRowCnt > 0 Then
                             mData(mRowCnt, 0) = "Total"
                             ' VT is the sheet row of mData(mRowCnt), so this formats the total
                             ' row.
@@ -155,8 +155,8 @@ Partial Public Class frmDayEndMail
                 mData1.range("A6:" & VF & "6").merge()
 
                 mData1.range("A1:" & VF & "1").value = "Order History for the Day " & mOrderdt
-                mData1.range("A2:" & VF & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.System) & " " & Format(Now, "dd-MMM-yy")
-                mData1.range("A3:" & VF & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.System) & " " & Now()
+                mData1.range("A2:" & VF & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy")
+                mData1.range("A3:" & VF & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now()
                 mData1.range("A4:" & VF & "4").value = "Stockist Name  - " & mCompname
                 mData1.range("A5:" & VF & "5").value = "Phone - " & mCompPhn
 
@@ -195,7 +195,7 @@ Partial Public Class frmDayEndMail
                 mFilename = Tmpsql
 
                 mwBook.SaveAs(Tmpsql)
-                mwBook.Close(Tmpsql)
+                mwBook.Close(False)
                 mFilename = Tmpsql
                 mexApp.quit()
             End If
@@ -216,9 +216,12 @@ Partial Public Class frmDayEndMail
                      " p.odt='" & mOrderdt & "' and pc.tag='Y') "
             gda.InsertUpdateDeleteRecord(Tmpsql)
         Catch ex As Exception
-            ' Errors are only logged. If one happens before the insert, nothing is recorded
-            ' and the same orders are exported again next run.
+            ' Errors are logged and Excel and the reader closed. If one happens before the
+            ' insert, nothing is recorded and the same orders are exported again next run.
             CreateTextFile("ErrlogOrdHistory.txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
+            If mCrdReader IsNot Nothing Then mCrdReader.Close()
         Finally
             fs = Nothing
             mwBook = Nothing

@@ -28,9 +28,10 @@ Partial Public Class frmDayEndMail
     Private Sub frmDayEndMail_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Dim objProcess() As System.Diagnostics.Process
         objProcess = System.Diagnostics.Process.GetProcessesByName(gAppName)
-        ' Runs only when more than one process with this name is running.
+        ' Runs only when more than one process with this name is running; this instance ends, and
+        ' the other runs on.
         If objProcess.Length > 1 Then
-            objProcess(0).Kill()
+            System.Diagnostics.Process.GetCurrentProcess().Kill()
         End If
     End Sub
 
@@ -127,6 +128,7 @@ Partial Public Class frmDayEndMail
                 mSendFrom = mFileReader.ReadLine
                 mSendPwd = mFileReader.ReadLine
                 mMailType = mFileReader.ReadLine
+                mFileReader.Close()
                 ' ReadLine returns Nothing past the last line, and VB string equality treats
                 ' Nothing and "" alike, so a missing or blank third line falls back to
                 ' smtp.gmail.com.
@@ -161,14 +163,14 @@ Partial Public Class frmDayEndMail
         ' leaves both values as far as they were assigned.
         Try
             cnt = 0
-            Dim mReader As System.IO.StreamReader = My. _
+            Using mReader As System.IO.StreamReader = My. _
                             Computer.FileSystem.OpenTextFileReader(My.Application.Info.DirectoryPath & "\Interval.txt")
-            cnt = CInt(mReader.ReadLine)
-            mMailTime = CInt(mReader.ReadLine)
+                cnt = CInt(mReader.ReadLine)
+                mMailTime = CInt(mReader.ReadLine)
 
-            If cnt < 1 Then cnt = 1
-            mInterval = cnt
-            mReader.Close()
+                If cnt < 1 Then cnt = 1
+                mInterval = cnt
+            End Using
         Catch filenotfoundException As System.IO.FileNotFoundException
             mInterval = 900000
             mMailTime = 18

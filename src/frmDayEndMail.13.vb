@@ -429,11 +429,12 @@ Partial Public Class frmDayEndMail
                 mFilename = ""
                 ReDim gSendSaleTo(20)
                 lAttachments.Clear()
+                ' As in the other branch, only an automatic run of this block rotates the marker.
+                If Not lManualMail And File.Exists("DayEndSale_" & Now.AddDays(-1).ToString("dd_MMM_yy") & ".txt") Then
+                    File.Delete("DayEndSale_" & Now.AddDays(-1).ToString("dd_MMM_yy") & ".txt")
+                End If
+                If Not lManualMail Then File.WriteAllText("DayEndSale_" & Now.ToString("dd_MMM_yy") & ".txt", "")
             End If
-            If Not lManualMail And File.Exists("DayEndSale_" & Now.AddDays(-1).ToString("dd_MMM_yy") & ".txt") Then
-                File.Delete("DayEndSale_" & Now.AddDays(-1).ToString("dd_MMM_yy") & ".txt")
-            End If
-            File.WriteAllText("DayEndSale_" & Now.ToString("dd_MMM_yy") & ".txt", "")
         End If
 
         ' Closes the shared db connection if this run or a report left it open.

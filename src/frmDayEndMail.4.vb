@@ -50,8 +50,8 @@ Partial Public Class frmDayEndMail
                                             "zz.LastOrdDt=(select top 1 odt from porder p with (nolock) " & _
                                             "where tag = 'D' and itemc =zz.itemcode order by odt desc ) from zzTmpLostOfItemOrd zz", 0)
             ' The loop prints an order's number only where it changes, so all lines of one order
-            ' need to come out next to each other.
-            mReader = gDA.GetRecords("select * from zzTmpLostOfItemOrd order by Odt desc,Ordno ")
+            ' need to come out next to each other. Odt is text, so it is sorted as a date.
+            mReader = gDA.GetRecords("select * from zzTmpLostOfItemOrd order by convert(datetime,Odt) desc,Ordno ")
             StrLastCol = "J"
             eR = 8
             LastRowNo = 0
@@ -108,8 +108,8 @@ Partial Public Class frmDayEndMail
                 .range("A5:" & StrLastCol & "5").merge()
                 .range("A6:" & StrLastCol & "6").merge()
                 .range("A1:" & StrLastCol & "1").value = "Lost of Items Report " & mBranch
-                .range("A2:" & StrLastCol & "2").value = "Default Date  - " & (WeekdayName(Weekday(System.DateTime.Now.Date)) & " " & Format(Now, "dd-MMM-yy"))
-                .range("A3:" & StrLastCol & "3").value = "Generated Date  - " & (WeekdayName(Weekday(System.DateTime.Now.Date)) & " " & Now)
+                .range("A2:" & StrLastCol & "2").value = "Default Date  - " & (WeekdayName(Weekday(System.DateTime.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy"))
+                .range("A3:" & StrLastCol & "3").value = "Generated Date  - " & (WeekdayName(Weekday(System.DateTime.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now)
                 .range("A4:" & StrLastCol & "4").value = "Stockist Name  - " & mCompname
                 .range("A5:" & StrLastCol & "5").value = "Phone - " & mCompPhn
 
@@ -174,15 +174,18 @@ Partial Public Class frmDayEndMail
                     FSO.DeleteFile(FILE_NAME)
                 End If
                 mwBook.SaveAs(FILE_NAME)
-                mwBook.Close(FILE_NAME)
+                mwBook.Close(False)
                 mFilename = FILE_NAME
                 mexApp.quit()
 
             End If
             mReader.Close()
         Catch ex As Exception
-            ' Failures are only logged to a time-stamped text file; the caller gets no exception.
+            ' Failures are logged to a time-stamped text file and Excel is closed; the caller gets
+            ' no exception.
             CreateTextFile("ErrlogExOFStck_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
         Finally
             ' The work tables are dropped on every exit, success or failure.
             Try

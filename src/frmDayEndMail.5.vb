@@ -57,7 +57,7 @@ Partial Public Class frmDayEndMail
             ' Takes the newest tag 'D' order date for the item, or null if there is none.
             gda.InsertUpdateDeleteRecord(" update zz set zz.LastOrdDt=(select top 1 odt from porder p with (nolock) where tag = 'D' and itemc =zz.itemcode order by odt desc ) from zzTmpLostOfItemOrd zz")
 
-            mReader = gda.GetRecords("select * from zzTmpLostOfItemOrd order by Odt desc,Ordno ")
+            mReader = gda.GetRecords("select * from zzTmpLostOfItemOrd order by convert(datetime,Odt) desc,Ordno ")
 
             mCol = "H"
             mFileName1 = "ListofLostofItems.xlsx"
@@ -116,8 +116,8 @@ Partial Public Class frmDayEndMail
                     .range("A6:" & mCol & "6").merge()
 
                     .range("A1:" & mCol & "1").value = "Lost of Items Report " & mBranch
-                    .range("A2:" & mCol & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date)) & " " & Format(Now, "dd-MMM-yy")
-                    .range("A3:" & mCol & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date)) & " " & Now
+                    .range("A2:" & mCol & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy")
+                    .range("A3:" & mCol & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now
                     .range("A4:" & mCol & "4").value = "Stockist Name  - " & mCompname
                     .range("A5:" & mCol & "5").value = "Phone - " & mCompPhn
 
@@ -181,7 +181,7 @@ Partial Public Class frmDayEndMail
                 ' Deleting the old file first stops SaveAs from halting on an overwrite prompt.
                 If d.FileExists(mFileName1) = True Then d.DeleteFile(mFileName1)
                 mwBook.SaveAs(mFileName1)
-                mwBook.Close(mFileName1)
+                mwBook.Close(False)
                 mFilename = mFileName1
                 mexApp.quit()
 
@@ -193,6 +193,8 @@ Partial Public Class frmDayEndMail
             ' The timestamp goes down to hundredths of a second, so repeated failures get separate
             ' files.
             Me.CreateTextFile("ErrlogExOFStck_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
 
         Finally
             ' The tables are dropped here so they do not outlast a failed run.

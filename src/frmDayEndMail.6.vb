@@ -54,8 +54,8 @@ Partial Public Class frmDayEndMail
             ' cell. Resize to 7 columns leaves out the buffer's eighth column.
             .range("A8").Resize(Row, 7).Value = pobj1
 
-            ' Row ends as 8 plus the item count, so three items give Row 11 and boxes over A7:G11.
-            DrawBoxes(mwSheet, "A7:" & colL & Row)
+            ' Row ends as 8 plus the item count, so three items give Row 11 and boxes over A7:G10.
+            DrawBoxes(mwSheet, "A7:" & colL & Row - 1)
 
             .range("A1:" & colL & "1").merge()
             .range("A2:" & colL & "2").merge()
@@ -66,9 +66,9 @@ Partial Public Class frmDayEndMail
 
             .range("A1:" & colL & "1").value = "New Items Created for the Day " & mBranch
             .range("A2:" & colL & "2").value = "Default Date  - " & WeekdayName(Weekday(Now.Date, _
-                                                FirstDayOfWeek.Sunday)) & " " & Format(Now, "dd-MMM-yy")
+                                                FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy")
             .range("A3:" & colL & "3").value = "Generated Date  - " & WeekdayName(Weekday(Now.Date, _
-                                                FirstDayOfWeek.Sunday)) & " " & Now
+                                                FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & " " & Now
             .range("A4:" & colL & "4").value = "Stockist Name  - " & mCompname
             .range("A5:" & colL & "5").value = "Phone - " & mCompPhn
 
@@ -93,7 +93,7 @@ Partial Public Class frmDayEndMail
 
             .range("A7:" & colL & "7").Value = Headings
 
-            .range("A7:" & colL & Row).Font.Name = "Rockwell"
+            .range("A7:" & colL & Row - 1).Font.Name = "Rockwell"
 
             .Range("A7:" & colL & "7").Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Maroon)
             .Range("A7:" & colL & "7").Font.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.White)
@@ -117,7 +117,7 @@ Partial Public Class frmDayEndMail
         mFilename = tmpfile
 
         mwBook.SaveAs(tmpfile)
-        mwBook.Close(tmpfile)
+        mwBook.Close(False)
         mFilename = tmpfile
 
         mexApp.quit()
@@ -129,12 +129,17 @@ Partial Public Class frmDayEndMail
         Exit Sub
 ErrorMsg:
         ' Error 53 (file not found) resumes at the next statement. Any other error is logged to a
-        ' timestamped text file and the routine ends.
+        ' timestamped text file, Excel and the reader are closed and the routine ends.
         Select Case Err.Number
             Case 53
                 Resume Next
         End Select
         CreateTextFile("ErrlogExNewItems_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", Err.Description)
+        If mwBook IsNot Nothing Then mwBook.Close(False)
+        If mexApp IsNot Nothing Then mexApp.quit()
+        mReader.Close()
+        mwBook = Nothing
+        mexApp = Nothing
 
     End Sub
 End Class

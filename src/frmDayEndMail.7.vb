@@ -77,7 +77,7 @@ Partial Public Class frmDayEndMail
                     ' The whole array is written in one COM call instead of one call per cell.
                     .range("A8").Resize(mRowHdr, 11).Value = arr
 
-                    DrawBoxes(mwSheet, "A7:" & mLastCol & mRowHdr)
+                    DrawBoxes(mwSheet, "A7:" & mLastCol & mRowHdr - 1)
                     .range("A1:" & mLastCol & "1").merge()
                     .range("A2:" & mLastCol & "2").merge()
                     .range("A3:" & mLastCol & "3").merge()
@@ -86,8 +86,8 @@ Partial Public Class frmDayEndMail
                     .range("A6:" & mLastCol & "6").merge()
 
                     .range("A1:" & mLastCol & "1").value = "Out of Stock Items Before Purchase of the Day " & mBranch
-                    .range("A2:" & mLastCol & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date)) & " " & Format(Now, "dd-MMM-yy")
-                    .range("A3:" & mLastCol & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date)) & " " & Now
+                    .range("A2:" & mLastCol & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy")
+                    .range("A3:" & mLastCol & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now
                     .range("A4:" & mLastCol & "4").value = "Stockist Name  - " & mCompname
                     .range("A5:" & mLastCol & "5").value = "Phone - " & mCompPhn
                     .range("A1:" & mLastCol & "6").Font.Name = "Times New Roman"
@@ -108,7 +108,7 @@ Partial Public Class frmDayEndMail
 
                     ' The seven headings fill A7:G7 in order, matching mLastCol.
                     .range("A7:" & mLastCol & "7").Value = mVHd
-                    .range("A7:" & mLastCol & mRowHdr).Font.Name = "Rockwell"
+                    .range("A7:" & mLastCol & mRowHdr - 1).Font.Name = "Rockwell"
                     .Range("A7:" & mLastCol & "7").Interior.Color = System.Drawing.ColorTranslator.ToOle(Color.Maroon)
                     .Range("A7:" & mLastCol & "7").Font.Color = System.Drawing.ColorTranslator.ToOle(Color.White)
                     .Range("A7:" & mLastCol & "7").Font.Bold = True
@@ -129,13 +129,16 @@ Partial Public Class frmDayEndMail
 
                 mFilename = mFileSaveAs
                 mwBook.SaveAs(mFileSaveAs)
-                mwBook.Close(mFileSaveAs)
+                mwBook.Close(False)
                 mFilename = mFileSaveAs
                 mexApp.quit()
             End If
             mDr.Close()
         Catch ex As Exception
             CreateTextFile("ErrlogOutStockItmBeforePur.txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
+            If mDr IsNot Nothing Then mDr.Close()
         Finally
             ' The temporary table is dropped even after a failure, and any error from the drop is
             ' ignored.

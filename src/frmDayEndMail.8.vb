@@ -34,8 +34,8 @@ Partial Public Class frmDayEndMail
             ' Column F is the sixth column, matching the six headers in A7:F7.
             mLastExcelCol = "F"
 
-            ' Srno starts at the first data row (8) and goes up once per record, so it gives the
-            ' bottom row for the range addresses below.
+            ' Srno starts at the first data row (8) and goes up once per record, so it ends one
+            ' below the bottom row for the range addresses below.
             Srno = 8
 
             Dim CurrentRow As Long = 0
@@ -72,12 +72,12 @@ Partial Public Class frmDayEndMail
                     ' COM call rather than one call per cell.
                     .range("A8").Resize(Srno, 6).Value = objdt
 
-                    DrawBoxes(mwSheet, "A7:" & mLastExcelCol & Srno)
+                    DrawBoxes(mwSheet, "A7:" & mLastExcelCol & Srno - 1)
                     .range("A1:" & mLastExcelCol & "1").merge() : .range("A2:" & mLastExcelCol & "2").merge() : .range("A3:" & mLastExcelCol & "3").merge() : .range("A4:" & mLastExcelCol & "4").merge()
                     .range("A5:" & mLastExcelCol & "5").merge() : .range("A6:" & mLastExcelCol & "6").merge()
                     .range("A1:" & mLastExcelCol & "1").value = "Zero Stock Items Report " & mBranch
-                    .range("A2:" & mLastExcelCol & "2").value = "Default Date  - " & VB.WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.System) & " " & Format(VB.Now, "dd-MMM-yy")
-                    .range("A3:" & mLastExcelCol & "3").value = "Generated Date  - " & VB.WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.System) & " " & Now
+                    .range("A2:" & mLastExcelCol & "2").value = "Default Date  - " & VB.WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(VB.Now, "dd-MMM-yy")
+                    .range("A3:" & mLastExcelCol & "3").value = "Generated Date  - " & VB.WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now
                     .range("A4:" & mLastExcelCol & "4").value = "Stockist Name  - " & mCompname
                     .range("A5:" & mLastExcelCol & "5").value = "Phone - " & mCompPhn
                     .range("A1:" & mLastExcelCol & "6").Font.Name = "Times New Roman"
@@ -99,7 +99,7 @@ Partial Public Class frmDayEndMail
                     .Range("A7:" & mLastExcelCol & "7").WrapText = True
                     ' -4108 is Excel's xlCenter constant.
                     .Range("A7:" & mLastExcelCol & "7").HorizontalAlignment = -4108
-                    .range("A7:" & mLastExcelCol & Srno).Font.Name = "Rockwell"
+                    .range("A7:" & mLastExcelCol & Srno - 1).Font.Name = "Rockwell"
                     .Range("A7:" & mLastExcelCol & "7").Interior.Color = ColorTranslator.ToOle(Color.Maroon)
                     .Range("A7:" & mLastExcelCol & "7").Font.Color = ColorTranslator.ToOle(Color.White)
                     .Range("A7:" & mLastExcelCol & "7").Font.Bold = True
@@ -125,7 +125,7 @@ Partial Public Class frmDayEndMail
                 If fso.FileExists(mFilename) = True Then fso.DeleteFile(mFilename)
                 mwBook.SaveAs(mFilename)
 
-                mwBook.Close(mFilename)
+                mwBook.Close(False)
                 mexApp.quit()
 
             End If
@@ -133,6 +133,9 @@ Partial Public Class frmDayEndMail
         Catch ex As Exception
             ' The timestamp in the name gives each failure its own log file.
             CreateTextFile("ErrlogZeroStock_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
+            mReader.Close()
         Finally
             fso = Nothing : mwBook = Nothing : mexApp = Nothing
         End Try

@@ -106,8 +106,8 @@ Partial Public Class frmDayEndMail
                     .range("A5:" & tp & "5").merge()
                     .range("A6:" & tp & "6").merge()
                     .range("A1:" & tp & "1").value = "Sale With Discount for the Day " + mBranch
-                    .range("A2:" & tp & "2").value = "Default Date  - " + WeekdayName(Weekday(Date.Now.Date)) + " " + Format(Now, "dd-MMM-yy")
-                    .range("A3:" & tp & "3").value = "Generated Date  - " + WeekdayName(Weekday(Date.Now.Date)) + " " & Now
+                    .range("A2:" & tp & "2").value = "Default Date  - " + WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) + " " + Format(Now, "dd-MMM-yy")
+                    .range("A3:" & tp & "3").value = "Generated Date  - " + WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) + " " & Now
                     .range("A4:" & tp & "4").value = "Stockist Name  - " & mCompname
                     .range("A5:" & tp & "5").value = "Phone - " & mCompPhn
                     .range("A1:" & tp & "6").Font.Name = "Times New Roman"
@@ -157,14 +157,17 @@ Partial Public Class frmDayEndMail
                     fso.DeleteFile(mFilename)
                 End If
                 mwBook.SaveAs(mFilename)
-                mwBook.Close(mFilename)
+                mwBook.Close(False)
                 mexApp.quit()
             End If
             rsmaster.Close()
         Catch ex As Exception
             ' Failures from the database or from Excel are logged to a file instead of being
-            ' shown, so the report is simply not produced.
+            ' shown, so the report is simply not produced; Excel and the reader are closed.
             CreateTextFile("ErrlogSalewithDis.txt", ex.Message)
+            If mwBook IsNot Nothing Then mwBook.Close(False)
+            If mexApp IsNot Nothing Then mexApp.quit()
+            If rsmaster IsNot Nothing Then rsmaster.Close()
         Finally
             Try
                 ' This runs whether or not the report succeeded, so the temporary table is dropped

@@ -2,8 +2,9 @@ Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form
 
     Private Sub ToExceCustCat()
-        ' Errors 53 and 5 resume at the next statement. Any other error writes a log file and
-        ' leaves the sub, so the table drops and the save further down are not reached.
+        ' Errors 53 and 5 resume at the next statement. Any other error writes a log file, closes
+        ' Excel and the readers and leaves the sub, so the table drops and the save further down
+        ' are not reached; the next run drops the tables first.
         On Error GoTo ErrHand
 
         Dim i As Integer
@@ -65,7 +66,7 @@ Partial Public Class frmDayEndMail
             arr(mRow, 0) = i
             arr(mRow, 1) = mReader.Item("Catname")
             arr(mRow, 2) = mReader.Item("SaleVal")
-            mStrsql = "select sum(SaleValThisMonth) from zzTempDayEndMailThisMonth where code= " & mReader.Item("code")
+            mStrsql = "select sum(SaleValThisMonth) from zzTempDayEndMailThisMonth where isnull(code,0)= " & mReader.Item("code")
             arr(mRow, 3) = (gda.GetRecordsCount(mStrsql))
             arr(mRow, 4) = gda.GetRecordsCount("select Count(*) as SaleBills from Salepurchase1 s with (nolock) inner join acm with(nolock) on s.acno = acm.code and s.slcd = acm.slcd left join AcmExtra a with(nolock) on acm.code = a.code and acm.slcd = a.slcd  left join master m with(nolock) on m.code = a.CustCat and m.slcd=" & IIf(mReader.Item("code") = 0, "'00'", "'CC'") & " where s.vdt ='" & Format(Now, "dd-MMM-yy") & "' and m.code = " & mReader.Item("code") & " and (s.status is null or s.status <> 'C') and s.trntype in ('SB')")
             arr(mRow, 5) = mReader.Item("SaleRetVal")
@@ -123,8 +124,8 @@ Partial Public Class frmDayEndMail
         sheetx.range("A6:" & mExcelCol & "6").merge
 
         sheetx.range("A1:" & mExcelCol & "1").value = "Customer Category Wise Sale " & mBranch
-        sheetx.range("A2:" & mExcelCol & "2").value = ("Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False) & " " & Format(Now, "dd-MMM-yy"))
-        sheetx.range("A3:" & mExcelCol & "3").value = ("Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False) & " " & Now)
+        sheetx.range("A2:" & mExcelCol & "2").value = ("Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy"))
+        sheetx.range("A3:" & mExcelCol & "3").value = ("Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now)
         sheetx.range("A4:" & mExcelCol & "4").value = ("Stockist Name  - " & mCompname)
         sheetx.range("A5:" & mExcelCol & "5").value = ("Phone - " & mCompPhn)
         sheetx.range("A1:" & mExcelCol & "6").Font.Name = "Times New Roman"
@@ -194,7 +195,7 @@ Partial Public Class frmDayEndMail
         mFilename = mFile
         mwBook.SaveAs(mFile)
 
-        mwBook.Close(mFile)
+        mwBook.Close(False)
         mFilename = mFile
         mexApp.quit()
 
@@ -209,6 +210,12 @@ ErrHand:
                 Resume Next
         End Select
         CreateTextFile("ErrlogExCustCat_" + Now.ToString("ddMMMyyyyHHmmssff") + ".txt", Err.Description)
+        If mwBook IsNot Nothing Then mwBook.Close(False)
+        If mexApp IsNot Nothing Then mexApp.quit()
+        If mReader1 IsNot Nothing Then mReader1.Close()
+        mReader.Close()
+        mwBook = Nothing
+        mexApp = Nothing
     End Sub
 
 End Class

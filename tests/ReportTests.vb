@@ -1,3 +1,4 @@
+Imports System.IO
 Imports Xunit
 
 ' One manual ELNOREL run over a day with some rows that each report must leave out.
@@ -14,6 +15,8 @@ Public Class ReportRun
         Sql("insert into StockMST (vdt, itemc, Qty) values (@p0, 2, 3), (@p1, 1, 10)", lToday.AddDays(-1), lToday)
         Sql("insert into item (code, barcode, name, compcode, Pic, Clqty, status, Flag, vdt) values (3, '0003', 'Hidden', 1, '1s', 0, 'A', '#HIDE', @p0)", lToday)
         Sql("insert into porder (ordno, odt, itemc, qty, QtyRecd, tag) values (7, @p0, 2, 5, -2, 'Y')", lToday)
+        Sql("insert into acm (code, slcd, name, Altercode) values (11, 'CL', 'Walk-in', 'C11')")
+        Sql("insert into salepurchase1 (vdt, vtyp, vno, trntype, status, acno, slcd, Amt01, disamtit, OrdNo, GSTVno) values (@p0, 'SB', 6, 'SB', 'A', 11, 'CL', 300, 0, 0, 'G6')", lToday)
         Dim lForm = NewForm()
         lForm.btnUpload.PerformClick()
         lForm.Close()
@@ -33,9 +36,10 @@ Public Class ReportTests
     Public Sub CustomerCategorySaleWithInterBranchAndTotalRows()
         Dim lSheet = Sheet("CustomerCategoryWiseSale.xlsx")
         Assert.Equal("Customer Category Wise Sale (Pune)", lSheet.Cell(1, 1).GetFormattedString())
-        Assert.Equal({"1", "Retail", "1450", "1450", "2", "100", "1", "30", "30", "0"}, Row(lSheet, 8, 10))
-        Assert.Equal({"2", "INTER BRANCH", "200", "0", "1", "0", "0", "", "", ""}, Row(lSheet, 9, 10))
-        Assert.Equal({"", "ToTal", "1650", "1450", "3", "100", "1", "30", "30", "0"}, Row(lSheet, 10, 10))
+        Assert.Equal({"1", "00 - DIRECT", "300", "300", "0", "0", "0", "0", "0", "0"}, Row(lSheet, 8, 10))
+        Assert.Equal({"2", "Retail", "1450", "1450", "2", "100", "1", "30", "30", "0"}, Row(lSheet, 9, 10))
+        Assert.Equal({"3", "INTER BRANCH", "200", "0", "1", "0", "0", "", "", ""}, Row(lSheet, 10, 10))
+        Assert.Equal({"", "ToTal", "1950", "1750", "3", "100", "1", "30", "30", "0"}, Row(lSheet, 11, 10))
     End Sub
 
     <Fact>
@@ -88,6 +92,8 @@ Public Class ReportTests
 End Class
 
 Public Class VeldeniaTests
+    Private ReadOnly Marker As String = Folder & "/DayEndSale_" & Now.ToString("dd_MMM_yy") & ".txt"
+
     <Fact>
     Public Sub LostOfItemsInEightColumnsThenNewItems()
         Reset("VELDENIA")
@@ -101,6 +107,43 @@ Public Class VeldeniaTests
         Assert.Equal({"0001", "Cipla", "Paracetamol", "10", "4", "6", "12.5", "75"}, Row(lSheet, 8, 8))
         Assert.Equal({"ToTal", "75"}, {lSheet.Cell(9, 3).GetFormattedString(), lSheet.Cell(9, 8).GetFormattedString()})
         Assert.Equal({"1", "Cipla", "0002", "Cetirizine", "15s", "30", "u2"}, Row(Sheet("ListofNewItems.xlsx"), 8, 7))
+        Assert.False(File.Exists(Marker))
         lForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledRunWritesTheMarkerOnlyFromTheMailHour()
+        Reset("VELDENIA")
+        SeedDay()
+        File.WriteAllLines(Folder & "/Interval.txt", {"2", "24"})
+        File.WriteAllText(Folder & "/DayEndSaleManual.txt", Now.ToString("dd-MMM-yyyy HH:mm:ss"))
+        Dim lForm = NewForm()
+        Run(lForm, "Timer_Tick", lForm.Timer, EventArgs.Empty)
+        Assert.Empty(Mails())
+        Assert.False(File.Exists(Marker))
+        SetField(lForm, "mMailTime", 0)
+        Run(lForm, "Timer_Tick", lForm.Timer, EventArgs.Empty)
+        Assert.Equal(2, Mails().Count)
+        Assert.True(File.Exists(Marker))
+        lForm.Close()
+    End Sub
+End Class
+
+' Expiry text is day first; a month-first culture must not swap it.
+Public Class SchemeExpiryCultureTests
+    <Fact>
+    Public Sub ExpiryIsReadDayFirstInAMonthFirstCulture()
+        Reset("ELNOREL")
+        SeedDay()
+        Dim lCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Dim lForm = NewForm()
+            lForm.btnUpload.PerformClick()
+            lForm.Close()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lCulture
+        End Try
+        Assert.Equal("01-Dec-2027", Sheet("ListofScmExpiry.xlsx").Cell(8, 5).GetFormattedString())
     End Sub
 End Class

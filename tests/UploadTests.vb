@@ -87,13 +87,15 @@ Public Class UploadTests
         Reset("ELNOREL")
         SeedDay()
         Sql("insert into porder (ordno, odt, itemc, qty, QtyRecd, tag) values (8, @p0, 2, 3, 0, 'P')", Date.Today)
-        Sql("insert into PorderCount (OrdNo, odt, sman, tag) values ('8', @p0, 3, 'P')", Date.Today)
+        Sql("insert into PorderCount (OrdNo, odt, sman, tag) values ('8', @p0, 4, 'P')", Date.Today)
+        Sql("insert into master (code, slcd, name, altercode) values (4, 'SM', 'Zed', 'S2')")
         Dim lForm = NewForm()
         lForm.btnUpload.PerformClick()
         Dim lSheet = Sheet("ListofOrdHistory.xlsx")
         Assert.Equal({"S1", "7", Now.ToString("dd-MMM-yyyy"), "", "", "Paracetamol", "10", "4", "125", "Invoiced"}, Row(lSheet, 8, 10))
-        Assert.Equal({"", "8", Now.ToString("dd-MMM-yyyy"), "", "", "Cetirizine", "3", "0", "54", "DNP"}, Row(lSheet, 9, 10))
-        Assert.Equal({"Total", "2", "", "", "", "", "13", "4", "179", ""}, Row(lSheet, 10, 10).Select(Function(v, i) If(i = 3, "", v)).ToArray())
+        Assert.Equal({"Total", "1", "", "", "", "", "10", "4", "125", ""}, Row(lSheet, 9, 10).Select(Function(v, i) If(i = 3, "", v)).ToArray())
+        Assert.Equal({"S2", "8", Now.ToString("dd-MMM-yyyy"), "", "", "Cetirizine", "3", "0", "54", "DNP"}, Row(lSheet, 10, 10))
+        Assert.Equal({"Total", "1", "", "", "", "", "3", "0", "54", ""}, Row(lSheet, 11, 10).Select(Function(v, i) If(i = 3, "", v)).ToArray())
         For Each lFile In Directory.GetFiles(Mailbox)
             File.Delete(lFile)
         Next
@@ -113,6 +115,23 @@ Public Class UploadTests
         lForm.btnUpload.PerformClick()
         Assert.Equal({"ErrlogScmExpiry.txt"}, ErrLogs())
         Assert.Equal(Daily.Take(2).Concat(Attached), Sent())
+        lForm.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ReportsThatCannotBeSavedAreLoggedAndLeaveNoExcelRunning()
+        Reset("ELNOREL")
+        SeedDay()
+        For Each lFile In Daily.Concat(Attached)
+            Directory.CreateDirectory(Folder & "/ErrLog/" & lFile)
+        Next
+        Dim lRunning = Excel.Application.Running
+        Dim lForm = NewForm()
+        lForm.btnUpload.PerformClick()
+        Assert.Empty(Mails())
+        ' The customer-category report resumes past its failed save; the other seven log it.
+        Assert.Equal(7, ErrLogs().Length)
+        Assert.Equal(lRunning, Excel.Application.Running)
         lForm.Close()
     End Sub
 End Class

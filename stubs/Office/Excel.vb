@@ -13,12 +13,19 @@ Namespace Excel
         Public ReadOnly Property ActiveWindow As New Window(Me)
         Friend ActiveBook As Workbook
         Friend Selected As IXLCell
+        ' Applications started and not yet quit: each would be an Excel process left running.
+        Public Shared Running As Integer
+
+        Public Sub New()
+            Running += 1
+        End Sub
 
         Public Function Sheets(lIndex As Integer) As Worksheet
             Return ActiveBook.Sheets(lIndex)
         End Function
 
         Public Sub Quit()
+            Running -= 1
         End Sub
     End Class
 
@@ -67,7 +74,9 @@ Namespace Excel
             mBook.SaveAs(lFileName)
         End Sub
 
-        Public Sub Close(Optional lFileName As Object = Nothing)
+        ' As in Excel, the first argument is SaveChanges, so a file name is a type mismatch; the
+        ' stand-in closes without saving.
+        Public Sub Close(Optional lSaveChanges As Boolean = False)
             mBook.Dispose()
         End Sub
     End Class
