@@ -133,5 +133,6 @@ Public Class UploadTests
         Assert.Equal(7, ErrLogs().Length)
         Assert.Equal(lRunning, Excel.Application.Running)
         lForm.Close()
+        Directory.Delete(Folder & "/ErrLog", True)
     End Sub
 End Class
