@@ -15,7 +15,7 @@ Partial Public Class frmDayEndMail
         ' balloon, when it is first activated; the handler is then removed, so a restore stays.
         RemoveHandler Me.Activated, AddressOf frmDayEndMail_Activated
         Me.WindowState = FormWindowState.Minimized
-        frmStockMail_Resize(sender, e)
+        frmDayEndMail_Resize(sender, e)
     End Sub
 
     Private Sub frmDayEndMail_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
@@ -184,7 +184,7 @@ Partial Public Class frmDayEndMail
 
     End Sub
 
-    Private Sub frmStockMail_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub frmDayEndMail_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Resize
         If Me.WindowState = FormWindowState.Minimized Then
             ShowNotify("DorreTra " & gAppName & " is running !!!")
         End If

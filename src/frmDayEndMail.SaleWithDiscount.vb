@@ -17,7 +17,7 @@ Partial Public Class frmDayEndMail
         Dim rsmaster As SqlDataReader
         Dim sheet As Integer
         Dim xlAppRowCount, rwCount As Long
-        Dim xlColCount As Long
+        Dim xlRowCount As Long
         Dim DtToDay As String = Now.ToString("dd-MMM-yyyy")
         Dim tp As String
         Dim fso As Object
@@ -59,10 +59,10 @@ Partial Public Class frmDayEndMail
 
             ' This is the last column: the 16 headings fill A to P.
             tp = "P"
-            ' This counts sheet rows, not columns. It starts at 8, the first data row, and after
-            ' the loop it points one past the last bill, where the totals go. With 3 bills it ends
-            ' at 11: data is in rows 8 to 10 and totals are in row 11.
-            xlColCount = 8
+            ' The row starts at 8, the first data row, and after the loop it points one past the
+            ' last bill, where the totals go. With 3 bills it ends at 11: data is in rows 8 to 10
+            ' and totals are in row 11.
+            xlRowCount = 8
             rwCount = 0
             MyArr = {"SrNo.", "BillNo", "BillDate", "CustomerCode", "CustomerName", "CategoryCode", _
                      "CategoryName", "SmanCode", "SmanName", "GrossAmt", "Disamt", "CGST", "SGST", "IGST", "RndAmt", "TotalAmt"}
@@ -92,13 +92,13 @@ Partial Public Class frmDayEndMail
                         arrGrid(rwCount, 14) = rsmaster("RndAmt").ToString()
                         arrGrid(rwCount, 15) = rsmaster("TotalAmt").ToString()
                         rwCount = rwCount + 1
-                        xlColCount = xlColCount + 1
+                        xlRowCount = xlRowCount + 1
                     Loop
-                    ' The block is xlColCount rows tall, which is more than the data, so the extra
+                    ' The block is xlRowCount rows tall, which is more than the data, so the extra
                     ' cells get empty array slots. The totals are written after this so they are
                     ' not cleared.
-                    .range("A8").Resize(xlColCount, 20).Value = arrGrid
-                    DrawBoxes(mwSheet, "A7:" & tp & xlColCount)
+                    .range("A8").Resize(xlRowCount, 20).Value = arrGrid
+                    DrawBoxes(mwSheet, "A7:" & tp & xlRowCount)
                     .range("A1:" & tp & "1").merge()
                     .range("A2:" & tp & "2").merge()
                     .range("A3:" & tp & "3").merge()
@@ -125,24 +125,24 @@ Partial Public Class frmDayEndMail
                     .Range("A5:" & tp & "5").Font.Size = 12
                     .Range("A6:" & tp & "6").Font.Size = 12
                     .range("A7:" & tp & "7").Value = MyArr
-                    .range("A7:" & tp & xlColCount).Font.Name = "Rockwell"
+                    .range("A7:" & tp & xlRowCount).Font.Name = "Rockwell"
                     .Range("A7:" & tp & "7").Interior.Color = ColorTranslator.ToOle(Color.Maroon)
                     .Range("A7:" & tp & "7").Font.Color = ColorTranslator.ToOle(Color.White)
                     .Range("A7:" & tp & "7").Font.Bold = True
                     .Range("A7:" & tp & "7").Font.Size = 11
                     ' Totals are added only when at least one bill was read. With one bill, J9
                     ' gets SUM(J8:J8).
-                    If xlColCount > 8 Then
-                        .range("I" + xlColCount.ToString() + ":I" + xlColCount.ToString()).Value = "ToTal"
-                        .range("J" + xlColCount.ToString() + ":J" + xlColCount.ToString()).Formula = "=SUM(J8:J" + (xlColCount - 1).ToString() + ")"
-                        .range("K" + xlColCount.ToString() + ":K" + xlColCount.ToString()).Formula = "=SUM(K8:K" + (xlColCount - 1).ToString() + ")"
-                        .range("L" + xlColCount.ToString() + ":L" + xlColCount.ToString()).Formula = "=SUM(L8:L" + (xlColCount - 1).ToString() + ")"
-                        .range("M" + xlColCount.ToString() + ":M" + xlColCount.ToString()).Formula = "=SUM(M8:M" + (xlColCount - 1).ToString() + ")"
-                        .range("N" + xlColCount.ToString() + ":N" + xlColCount.ToString()).Formula = "=SUM(N8:N" + (xlColCount - 1).ToString() + ")"
-                        .range("O" + xlColCount.ToString() + ":O" + xlColCount.ToString()).Formula = "=SUM(O8:O" + (xlColCount - 1).ToString() + ")"
-                        .range("P" + xlColCount.ToString() + ":P" + xlColCount.ToString()).Formula = "=SUM(P8:P" + (xlColCount - 1).ToString() + ")"
-                        .Range("I" + xlColCount.ToString() + ":" + tp + xlColCount.ToString()).Font.Bold = True
-                        .Range("I" + xlColCount.ToString() + ":" + tp + xlColCount.ToString()).Font.Size = 12
+                    If xlRowCount > 8 Then
+                        .range("I" + xlRowCount.ToString() + ":I" + xlRowCount.ToString()).Value = "ToTal"
+                        .range("J" + xlRowCount.ToString() + ":J" + xlRowCount.ToString()).Formula = "=SUM(J8:J" + (xlRowCount - 1).ToString() + ")"
+                        .range("K" + xlRowCount.ToString() + ":K" + xlRowCount.ToString()).Formula = "=SUM(K8:K" + (xlRowCount - 1).ToString() + ")"
+                        .range("L" + xlRowCount.ToString() + ":L" + xlRowCount.ToString()).Formula = "=SUM(L8:L" + (xlRowCount - 1).ToString() + ")"
+                        .range("M" + xlRowCount.ToString() + ":M" + xlRowCount.ToString()).Formula = "=SUM(M8:M" + (xlRowCount - 1).ToString() + ")"
+                        .range("N" + xlRowCount.ToString() + ":N" + xlRowCount.ToString()).Formula = "=SUM(N8:N" + (xlRowCount - 1).ToString() + ")"
+                        .range("O" + xlRowCount.ToString() + ":O" + xlRowCount.ToString()).Formula = "=SUM(O8:O" + (xlRowCount - 1).ToString() + ")"
+                        .range("P" + xlRowCount.ToString() + ":P" + xlRowCount.ToString()).Formula = "=SUM(P8:P" + (xlRowCount - 1).ToString() + ")"
+                        .Range("I" + xlRowCount.ToString() + ":" + tp + xlRowCount.ToString()).Font.Bold = True
+                        .Range("I" + xlRowCount.ToString() + ":" + tp + xlRowCount.ToString()).Font.Size = 12
                     End If
                     ' A8 is selected before freezing so that rows 1 to 7 stay visible while
                     ' scrolling.
