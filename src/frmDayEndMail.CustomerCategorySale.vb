@@ -58,10 +58,6 @@ Partial Public Class frmDayEndMail
         mCodeStr = ""
         i = 1
 
-        Dim sheetx As Object
-
-        sheetx = mwSheet
-
         While mReader.Read
             arr(mRow, 0) = i
             arr(mRow, 1) = mReader.Item("Catname")
@@ -114,71 +110,69 @@ Partial Public Class frmDayEndMail
 
         ' Only the top-left dbngrec × 10 block of arr is written, starting at A8. Cells that were
         ' never filled come out blank.
-        sheetx.range("A8").Resize(dbngrec, 10).Value = arr
+        mwSheet.range("A8").Resize(dbngrec, 10).Value = arr
         DrawBoxes(mwSheet, "A7:" & mExcelCol & CStr(dbngrec))
-        sheetx.range("A1:" & mExcelCol & "1").merge
-        sheetx.range("A2:" & mExcelCol & "2").merge
-        sheetx.range("A3:" & mExcelCol & "3").merge
-        sheetx.range("A4:" & mExcelCol & "4").merge
-        sheetx.range("A5:" & mExcelCol & "5").merge
-        sheetx.range("A6:" & mExcelCol & "6").merge
+        mwSheet.range("A1:" & mExcelCol & "1").merge
+        mwSheet.range("A2:" & mExcelCol & "2").merge
+        mwSheet.range("A3:" & mExcelCol & "3").merge
+        mwSheet.range("A4:" & mExcelCol & "4").merge
+        mwSheet.range("A5:" & mExcelCol & "5").merge
+        mwSheet.range("A6:" & mExcelCol & "6").merge
 
-        sheetx.range("A1:" & mExcelCol & "1").value = "Customer Category Wise Sale " & mBranch
-        sheetx.range("A2:" & mExcelCol & "2").value = ("Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy"))
-        sheetx.range("A3:" & mExcelCol & "3").value = ("Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now)
-        sheetx.range("A4:" & mExcelCol & "4").value = ("Stockist Name  - " & mCompname)
-        sheetx.range("A5:" & mExcelCol & "5").value = ("Phone - " & mCompPhn)
-        sheetx.range("A1:" & mExcelCol & "6").Font.Name = "Times New Roman"
-        sheetx.range("A1:" & mExcelCol & "1").Font.Bold = True
-        sheetx.range("A4:" & mExcelCol & "4").Font.Bold = True
-        sheetx.Range("A1:" & mExcelCol & "1").Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.DarkOrange)
-        sheetx.Range("A1:" & mExcelCol & "1").Font.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.White)
-        sheetx.rows("1").rowheight = 35.5
-        sheetx.rows("6").rowheight = 8.5
-        sheetx.Range("A1:" & mExcelCol & "1").Font.Size = 18
-        sheetx.Range("A2:" & mExcelCol & "2").Font.Size = 12
-        sheetx.Range("A3:" & mExcelCol & "3").Font.Size = 12
-        sheetx.Range("A4:" & mExcelCol & "4").Font.Size = 12
-        sheetx.Range("A5:" & mExcelCol & "5").Font.Size = 12
-        sheetx.Range("A6:" & mExcelCol & "6").Font.Size = 12
+        mwSheet.range("A1:" & mExcelCol & "1").value = "Customer Category Wise Sale " & mBranch
+        mwSheet.range("A2:" & mExcelCol & "2").value = ("Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy"))
+        mwSheet.range("A3:" & mExcelCol & "3").value = ("Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now)
+        mwSheet.range("A4:" & mExcelCol & "4").value = ("Stockist Name  - " & mCompname)
+        mwSheet.range("A5:" & mExcelCol & "5").value = ("Phone - " & mCompPhn)
+        mwSheet.range("A1:" & mExcelCol & "6").Font.Name = "Times New Roman"
+        mwSheet.range("A1:" & mExcelCol & "1").Font.Bold = True
+        mwSheet.range("A4:" & mExcelCol & "4").Font.Bold = True
+        mwSheet.Range("A1:" & mExcelCol & "1").Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.DarkOrange)
+        mwSheet.Range("A1:" & mExcelCol & "1").Font.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.White)
+        mwSheet.rows("1").rowheight = 35.5
+        mwSheet.rows("6").rowheight = 8.5
+        mwSheet.Range("A1:" & mExcelCol & "1").Font.Size = 18
+        mwSheet.Range("A2:" & mExcelCol & "2").Font.Size = 12
+        mwSheet.Range("A3:" & mExcelCol & "3").Font.Size = 12
+        mwSheet.Range("A4:" & mExcelCol & "4").Font.Size = 12
+        mwSheet.Range("A5:" & mExcelCol & "5").Font.Size = 12
+        mwSheet.Range("A6:" & mExcelCol & "6").Font.Size = 12
 
         Dim headr() As String
         headr = New String() {" SrNo.", "Category", "Sales", "This Month Sale", "No. of Invoices", "Sales Ret.", "No. of Sales Ret.", "CGST Amt.", "SGST Amt.", "IGST Amt."}
-        sheetx.range("A7:" & mExcelCol & "7").Value = headr
-        sheetx.Range("A7:" & mExcelCol & "7").WrapText = True
+        mwSheet.range("A7:" & mExcelCol & "7").Value = headr
+        mwSheet.Range("A7:" & mExcelCol & "7").WrapText = True
         ' -4108 is Excel's centre alignment value.
-        sheetx.Range("A7:" & mExcelCol & "7").HorizontalAlignment = -4108
-        sheetx.range("A7:" & mExcelCol & dbngrec).Font.Name = "Rockwell"
-        sheetx.Range("A7:" & mExcelCol & "7").Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Maroon)
-        sheetx.Range("A7:" & mExcelCol & "7").Font.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.White)
-        sheetx.Range("A7:" & mExcelCol & "7").Font.Bold = True
-        sheetx.Range("A7:" & mExcelCol & "7").Font.Size = 11
+        mwSheet.Range("A7:" & mExcelCol & "7").HorizontalAlignment = -4108
+        mwSheet.range("A7:" & mExcelCol & dbngrec).Font.Name = "Rockwell"
+        mwSheet.Range("A7:" & mExcelCol & "7").Interior.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.Maroon)
+        mwSheet.Range("A7:" & mExcelCol & "7").Font.Color = System.Drawing.ColorTranslator.ToOle(System.Drawing.Color.White)
+        mwSheet.Range("A7:" & mExcelCol & "7").Font.Bold = True
+        mwSheet.Range("A7:" & mExcelCol & "7").Font.Size = 11
 
         If dbngrec > 8 Then
-            sheetx.Range("B" & CStr(dbngrec) & ":B" & CStr(dbngrec)).Value = "ToTal"
+            mwSheet.Range("B" & CStr(dbngrec) & ":B" & CStr(dbngrec)).Value = "ToTal"
             ' Each SUM stops at dbngrec-1, so the inter-branch row is included in every column
             ' total.
-            sheetx.Range("C" & CStr(dbngrec) & ":C" & CStr(dbngrec)).Formula = "=SUM(C8:C" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("D" & CStr(dbngrec) & ":D" & CStr(dbngrec)).Formula = "=SUM(D8:D" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("E" & CStr(dbngrec) & ":E" & CStr(dbngrec)).Formula = "=SUM(E8:E" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("F" & CStr(dbngrec) & ":F" & CStr(dbngrec)).Formula = "=SUM(F8:F" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("G" & CStr(dbngrec) & ":G" & CStr(dbngrec)).Formula = "=SUM(G8:G" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("H" & CStr(dbngrec) & ":H" & CStr(dbngrec)).Formula = "=SUM(H8:H" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("I" & CStr(dbngrec) & ":I" & CStr(dbngrec)).Formula = "=SUM(I8:I" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("J" & CStr(dbngrec) & ":J" & CStr(dbngrec)).Formula = "=SUM(J8:J" & CStr(dbngrec - 1) & ")"
-            sheetx.Range("B" & CStr(dbngrec) & ":" & mExcelCol & CStr(dbngrec)).Font.Bold = True
-            sheetx.Range("B" & CStr(dbngrec) & ":" & mExcelCol & CStr(dbngrec)).Font.Size = 12
+            mwSheet.Range("C" & CStr(dbngrec) & ":C" & CStr(dbngrec)).Formula = "=SUM(C8:C" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("D" & CStr(dbngrec) & ":D" & CStr(dbngrec)).Formula = "=SUM(D8:D" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("E" & CStr(dbngrec) & ":E" & CStr(dbngrec)).Formula = "=SUM(E8:E" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("F" & CStr(dbngrec) & ":F" & CStr(dbngrec)).Formula = "=SUM(F8:F" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("G" & CStr(dbngrec) & ":G" & CStr(dbngrec)).Formula = "=SUM(G8:G" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("H" & CStr(dbngrec) & ":H" & CStr(dbngrec)).Formula = "=SUM(H8:H" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("I" & CStr(dbngrec) & ":I" & CStr(dbngrec)).Formula = "=SUM(I8:I" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("J" & CStr(dbngrec) & ":J" & CStr(dbngrec)).Formula = "=SUM(J8:J" & CStr(dbngrec - 1) & ")"
+            mwSheet.Range("B" & CStr(dbngrec) & ":" & mExcelCol & CStr(dbngrec)).Font.Bold = True
+            mwSheet.Range("B" & CStr(dbngrec) & ":" & mExcelCol & CStr(dbngrec)).Font.Size = 12
 
         End If
 
         ' FreezePanes splits at the active cell, so A8 must be selected first to keep rows 1–7 on
         ' screen.
-        sheetx.Cells(8, 1).select
+        mwSheet.Cells(8, 1).select
         mexApp.Activewindow.freezepanes = True
 
-        sheetx.Range("A:" & mExcelCol).entirecolumn.autofit
-
-        sheetx = Nothing
+        mwSheet.Range("A:" & mExcelCol).entirecolumn.autofit
 
         Setting(mwSheet, mwBook, mexApp, 1)
 

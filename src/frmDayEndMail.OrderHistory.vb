@@ -56,11 +56,9 @@ Partial Public Class frmDayEndMail
             If mCrdReader.HasRows Then
 
                 fs = CreateObject("Scripting.FileSystemObject")
-                Dim mData1 As Object
                 mexApp = CreateObject("Excel.Application")
                 mwBook = mexApp.Workbooks.Add
                 mwSheet = mexApp.Sheets(1)
-                mData1 = mwSheet
 
                 While mCrdReader.Read
                     ' A total row is written before the first line of a new salesman, closing
@@ -70,9 +68,9 @@ Partial Public Class frmDayEndMail
                             mData(mRowCnt, 0) = "Total"
                             ' VT is the sheet row of mData(mRowCnt), so this formats the total
                             ' row.
-                            mData1.Range("A" & VT & ":" & VF & VT).Font.Bold = True
-                            mData1.Range("A" & VT & ":" & VF & VT).Font.Size = 12
-                            mData1.Range("A" & VT & ":" & VF & VT).Interior.Color = ColorTranslator.ToOle(Color.Goldenrod)
+                            mwSheet.Range("A" & VT & ":" & VF & VT).Font.Bold = True
+                            mwSheet.Range("A" & VT & ":" & VF & VT).Font.Size = 12
+                            mwSheet.Range("A" & VT & ":" & VF & VT).Interior.Color = ColorTranslator.ToOle(Color.Goldenrod)
                             ' The order number is only written on the first line of each
                             ' order, so counting column B gives orders, not item lines.
                             mData(mRowCnt, 1) = "=COUNT(B" & VTmpTC & ":B" & VT - 1 & ")"
@@ -134,9 +132,9 @@ Partial Public Class frmDayEndMail
                 ' After the loop this closes the last salesman's block.
                 mData(mRowCnt, 0) = "Total"
 
-                mData1.Range("A" & VT & ":" & VF & VT).Font.Bold = True
-                mData1.Range("A" & VT & ":" & VF & VT).Font.Size = 12
-                mData1.Range("A" & VT & ":" & VF & VT).Interior.Color = ColorTranslator.ToOle(Color.Goldenrod)
+                mwSheet.Range("A" & VT & ":" & VF & VT).Font.Bold = True
+                mwSheet.Range("A" & VT & ":" & VF & VT).Font.Size = 12
+                mwSheet.Range("A" & VT & ":" & VF & VT).Interior.Color = ColorTranslator.ToOle(Color.Goldenrod)
                 mData(mRowCnt, 1) = "=COUNT(B" & VTmpTC & ":B" & VT - 1 & ")"
                 mData(mRowCnt, 3) = "=SUM(IF(FREQUENCY(D" & VTmpTC & ":D" & VT - 1 & ",D" & VTmpTC & ":D" & VT - 1 & ")>0,1))"
                 mData(mRowCnt, 6) = "=SUM(G" & VTmpTC & ":G" & VT - 1 & ")"
@@ -144,49 +142,48 @@ Partial Public Class frmDayEndMail
                 mData(mRowCnt, 8) = "=SUM(I" & VTmpTC & ":I" & VT - 1 & ")"
 
                 ' Array row 0 goes to sheet row 8.
-                mData1.range("A8").Resize(VT, 11).Value = mData
+                mwSheet.range("A8").Resize(VT, 11).Value = mData
                 DrawBoxes(mwSheet, "A7:" & VF & VT)
 
-                mData1.range("A1:" & VF & "1").merge()
-                mData1.range("A2:" & VF & "2").merge()
-                mData1.range("A3:" & VF & "3").merge()
-                mData1.range("A4:" & VF & "4").merge()
-                mData1.range("A5:" & VF & "5").merge()
-                mData1.range("A6:" & VF & "6").merge()
+                mwSheet.range("A1:" & VF & "1").merge()
+                mwSheet.range("A2:" & VF & "2").merge()
+                mwSheet.range("A3:" & VF & "3").merge()
+                mwSheet.range("A4:" & VF & "4").merge()
+                mwSheet.range("A5:" & VF & "5").merge()
+                mwSheet.range("A6:" & VF & "6").merge()
 
-                mData1.range("A1:" & VF & "1").value = "Order History for the Day " & mOrderdt
-                mData1.range("A2:" & VF & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy")
-                mData1.range("A3:" & VF & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now()
-                mData1.range("A4:" & VF & "4").value = "Stockist Name  - " & mCompname
-                mData1.range("A5:" & VF & "5").value = "Phone - " & mCompPhn
+                mwSheet.range("A1:" & VF & "1").value = "Order History for the Day " & mOrderdt
+                mwSheet.range("A2:" & VF & "2").value = "Default Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Format(Now, "dd-MMM-yy")
+                mwSheet.range("A3:" & VF & "3").value = "Generated Date  - " & WeekdayName(Weekday(Date.Now.Date), False, FirstDayOfWeek.Sunday) & " " & Now()
+                mwSheet.range("A4:" & VF & "4").value = "Stockist Name  - " & mCompname
+                mwSheet.range("A5:" & VF & "5").value = "Phone - " & mCompPhn
 
-                mData1.range("A1:" & VF & "6").Font.Name = "Times New Roman"
-                mData1.range("A1:" & VF & "1").Font.Bold = True
-                mData1.range("A4:" & VF & "4").Font.Bold = True
+                mwSheet.range("A1:" & VF & "6").Font.Name = "Times New Roman"
+                mwSheet.range("A1:" & VF & "1").Font.Bold = True
+                mwSheet.range("A4:" & VF & "4").Font.Bold = True
 
-                mData1.Range("A1:" & VF & "1").Interior.Color = ColorTranslator.ToOle(Color.DarkOrange)
-                mData1.Range("A1:" & VF & "1").Font.Color = ColorTranslator.ToOle(Color.White)
-                mData1.rows("1").rowheight = 35.5
-                mData1.rows("6").rowheight = 8.5
+                mwSheet.Range("A1:" & VF & "1").Interior.Color = ColorTranslator.ToOle(Color.DarkOrange)
+                mwSheet.Range("A1:" & VF & "1").Font.Color = ColorTranslator.ToOle(Color.White)
+                mwSheet.rows("1").rowheight = 35.5
+                mwSheet.rows("6").rowheight = 8.5
 
-                mData1.Range("A1:" & VF & "1").Font.Size = 18
-                mData1.Range("A2:" & VF & "2").Font.Size = 12
-                mData1.Range("A3:" & VF & "3").Font.Size = 12
-                mData1.Range("A4:" & VF & "4").Font.Size = 12
-                mData1.Range("A5:" & VF & "5").Font.Size = 12
-                mData1.Range("A6:" & VF & "6").Font.Size = 12
-                mData1.range("A7:" & VF & "7").Value = crc
-                mData1.range("A7:" & VF & VT).Font.Name = "Rockwell"
-                mData1.range("A7:" & VF & "7").Interior.Color = ColorTranslator.ToOle(Color.Maroon)
-                mData1.range("A7:" & VF & "7").Font.Color = ColorTranslator.ToOle(Color.White)
-                mData1.range("A7:" & VF & "7").Font.Bold = True
-                mData1.range("A7:" & VF & "7").Font.Size = 11
+                mwSheet.Range("A1:" & VF & "1").Font.Size = 18
+                mwSheet.Range("A2:" & VF & "2").Font.Size = 12
+                mwSheet.Range("A3:" & VF & "3").Font.Size = 12
+                mwSheet.Range("A4:" & VF & "4").Font.Size = 12
+                mwSheet.Range("A5:" & VF & "5").Font.Size = 12
+                mwSheet.Range("A6:" & VF & "6").Font.Size = 12
+                mwSheet.range("A7:" & VF & "7").Value = crc
+                mwSheet.range("A7:" & VF & VT).Font.Name = "Rockwell"
+                mwSheet.range("A7:" & VF & "7").Interior.Color = ColorTranslator.ToOle(Color.Maroon)
+                mwSheet.range("A7:" & VF & "7").Font.Color = ColorTranslator.ToOle(Color.White)
+                mwSheet.range("A7:" & VF & "7").Font.Bold = True
+                mwSheet.range("A7:" & VF & "7").Font.Size = 11
                 ' Freezing at A8 keeps the title and heading rows visible while scrolling.
-                mData1.Cells(8, 1).select()
+                mwSheet.Cells(8, 1).select()
                 mexApp.Activewindow.freezepanes = True
 
-                mData1.Range("A:" & VF).entirecolumn.autofit()
-                mData1 = Nothing
+                mwSheet.Range("A:" & VF).entirecolumn.autofit()
                 Setting(mwSheet, mwBook, mexApp, 1)
                 Tmpsql = mFileDir & "\ListofOrdHistory.xlsx"
                 ' The old file is deleted first so SaveAs does not stop to ask about
