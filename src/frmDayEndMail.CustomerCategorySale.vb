@@ -63,7 +63,7 @@ Partial Public Class frmDayEndMail
             arr(mRow, 1) = mReader.Item("Catname")
             arr(mRow, 2) = mReader.Item("SaleVal")
             mStrsql = "select sum(SaleValThisMonth) from zzTempDayEndMailThisMonth where isnull(code,0)= " & mReader.Item("code")
-            arr(mRow, 3) = (gda.GetRecordsCount(mStrsql))
+            arr(mRow, 3) = gda.GetRecordsCount(mStrsql)
             arr(mRow, 4) = gda.GetRecordsCount("select Count(*) as SaleBills from Salepurchase1 s with (nolock) inner join acm with(nolock) on s.acno = acm.code and s.slcd = acm.slcd left join AcmExtra a with(nolock) on acm.code = a.code and acm.slcd = a.slcd  left join master m with(nolock) on m.code = a.CustCat and m.slcd=" & IIf(mReader.Item("code") = 0, "'00'", "'CC'") & " where s.vdt ='" & Format(Now, "dd-MMM-yy") & "' and m.code = " & mReader.Item("code") & " and (s.status is null or s.status <> 'C') and s.trntype in ('SB')")
             arr(mRow, 5) = mReader.Item("SaleRetVal")
             arr(mRow, 6) = gda.GetRecordsCount("select Count(*) as SaleBills from Salepurchase1 s with (nolock) inner join acm with(nolock) on s.acno = acm.code and s.slcd = acm.slcd left join AcmExtra a with(nolock) on acm.code = a.code and acm.slcd = a.slcd  left join master m with(nolock) on m.code = a.CustCat and m.slcd=" & IIf(mReader.Item("code") = 0, "'00'", "'CC'") & " where s.vdt ='" & Format(Now, "dd-MMM-yy") & "' and m.code = " & mReader.Item("code") & " and (s.status is null or s.status <> 'C') and s.trntype in ('SR')")

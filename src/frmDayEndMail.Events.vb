@@ -153,9 +153,9 @@ Partial Public Class frmDayEndMail
                 mReader.Close()
             End If
         Catch filenotfoundException As System.IO.FileNotFoundException
-            MsgBox(filenotfoundException.Message.ToString)
+            MsgBox(filenotfoundException.Message)
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
 
         ' Interval.txt: first line is the interval, clamped to at least 1; second line is
@@ -175,7 +175,7 @@ Partial Public Class frmDayEndMail
             mInterval = 900000
             mMailTime = 18
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
         ' 10 * 60000 ms = 600,000 ms, so the timer fires every ten minutes whatever Interval.txt
         ' holds.
@@ -236,7 +236,7 @@ Partial Public Class frmDayEndMail
         Dim mContent As String() = System.IO.File.ReadAllLines(Application.StartupPath + "\DayEndSaleManual.txt")
         If mContent.Count > 0 Then
             ' CDate parses the "dd-MMM-yyyy HH:mm:ss" text with the current culture.
-            mDayEndManualSale = CDate(mContent(0).ToString)
+            mDayEndManualSale = CDate(mContent(0))
         Else
             System.IO.File.WriteAllText(Application.StartupPath + "\DayEndSaleManual.txt", Now.ToString("dd-MMM-yyyy HH:mm:ss"))
             mDayEndManualSale = Now.ToString("dd-MMM-yyyy HH:mm:ss")

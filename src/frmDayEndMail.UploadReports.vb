@@ -36,8 +36,7 @@ Partial Public Class frmDayEndMail
             ' Outlook gets a plain-text body aligned with spaces. The other mail types get the
             ' HTML table built below. Val turns an empty or non-numeric string into 0, so "" shows
             ' as 0.00 and "1234.5" shows as 1234.50.
-            Dim mbodyStr As String = "BRIDAVIO                                " & Format(Val(mApolloSale), "0.00") & vbCrLf & "INTER BRANCH                         " & Format(Val(mBT), "0.00") & vbCrLf & "TRADE                              " & Format(Val(mTradeSale), "0.00") & vbCrLf & "TOTAL SALE                      " & Format(Val(mTotSale), "0.00") & vbCrLf & "TOTAL ITEMS                             " & Convert.ToString(mTotItems) & vbCrLf & "TOTAL LOST OF ITEMS                    " & Convert.ToString(mTotOutOfStock) & vbCrLf & "TOTAL NO. OF INVOICES            " & Convert.ToString(mTotInvoices) & vbCrLf & vbCrLf & "OUT OF STOCK LIST                                  As Per Attachment" & vbCrLf & "NEW ITEMS CREATED FOR THE DAY        As Per Attachment"
-            mBody = mbodyStr.ToString
+            mBody = "BRIDAVIO                                " & Format(Val(mApolloSale), "0.00") & vbCrLf & "INTER BRANCH                         " & Format(Val(mBT), "0.00") & vbCrLf & "TRADE                              " & Format(Val(mTradeSale), "0.00") & vbCrLf & "TOTAL SALE                      " & Format(Val(mTotSale), "0.00") & vbCrLf & "TOTAL ITEMS                             " & Convert.ToString(mTotItems) & vbCrLf & "TOTAL LOST OF ITEMS                    " & Convert.ToString(mTotOutOfStock) & vbCrLf & "TOTAL NO. OF INVOICES            " & Convert.ToString(mTotInvoices) & vbCrLf & vbCrLf & "OUT OF STOCK LIST                                  As Per Attachment" & vbCrLf & "NEW ITEMS CREATED FOR THE DAY        As Per Attachment"
         Else
             ' The HTML body carries the same rows and order as the plain-text body. Keep the two
             ' in step when adding a figure.
@@ -79,7 +78,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     ' Reset so the next report's list fills gSendSaleTo from index 0.
@@ -119,7 +118,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -149,7 +148,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -197,7 +196,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -229,7 +228,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -260,7 +259,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -291,7 +290,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -322,7 +321,7 @@ Partial Public Class frmDayEndMail
                     End If
                     gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                     For Each i As String In gSendSaleToFile
-                        gSendSaleTo(lcnt) = i.ToString()
+                        gSendSaleTo(lcnt) = i
                         lcnt = lcnt + 1
                     Next
                     lcnt = 0
@@ -368,7 +367,7 @@ Partial Public Class frmDayEndMail
                 End If
                 gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                 For Each i As String In gSendSaleToFile
-                    gSendSaleTo(lcnt) = i.ToString()
+                    gSendSaleTo(lcnt) = i
                     lcnt = lcnt + 1
                 Next
                 lcnt = 0
@@ -403,7 +402,7 @@ Partial Public Class frmDayEndMail
                 End If
                 gSendSaleToFile = System.IO.File.ReadAllLines(fil)
                 For Each i As String In gSendSaleToFile
-                    gSendSaleTo(lcnt) = i.ToString()
+                    gSendSaleTo(lcnt) = i
                     lcnt = lcnt + 1
                 Next
                 lcnt = 0

@@ -159,7 +159,7 @@ Partial Public Class frmDayEndMail
             smtp.Send(message)
         Catch ex As Exception
             Mail = False
-            CreateTextFile("ErrlogMail_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", ex.Message.ToString)
+            CreateTextFile("ErrlogMail_" & Now.ToString("ddMMMyyyyHHmmssff") & ".txt", ex.Message)
         Finally
             ' Disposing the message releases the attachments' open file handles.
             message.Dispose()
@@ -174,7 +174,7 @@ Partial Public Class frmDayEndMail
         Try
             For i = 0 To gSendSaleTo.Length - 1
                 If gSendSaleTo(i) = "" Then Exit For
-                lEmailTo = lEmailTo & "," & gSendSaleTo(i).ToString
+                lEmailTo = lEmailTo & "," & gSendSaleTo(i)
             Next
             ' This drops the leading comma. With no recipients the string is empty and Substring
             ' throws, so the Catch logs it and returns False.
