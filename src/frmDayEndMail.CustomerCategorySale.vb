@@ -1,7 +1,7 @@
 Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form
 
-    Private Sub ToExceCustCat()
+    Private Sub ToExcelCustCat()
         ' Errors 53 and 5 resume at the next statement. Any other error writes a log file, closes
         ' Excel and the readers and leaves the sub, so the table drops and the save further down
         ' are not reached; the next run drops the tables first.

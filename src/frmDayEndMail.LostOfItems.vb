@@ -3,7 +3,7 @@ Imports System.Data
 Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form
 
-    Private Sub ToExceLostOfItem()
+    Private Sub ToExcelLostOfItem()
         ' Rows are capped at 200001; one more throws, and the Catch below only logs it, so no file
         ' is written.
         Dim strData(200000, 11) As Object

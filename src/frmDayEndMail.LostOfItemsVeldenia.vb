@@ -8,7 +8,7 @@ Partial Public Class frmDayEndMail
     ''' mFileDir. mFilename is set only when rows exist and the save succeeds. Any error is written
     ''' to a timestamped text file.
     ''' </summary>
-    Private Sub ToExceLostOfItem_VELDENIA()
+    Private Sub ToExcelLostOfItem_VELDENIA()
         ' The array holds up to 200,001 rows. More rows throw inside the loop, and the catch logs
         ' the error.
         Dim mitem(200000, 11)

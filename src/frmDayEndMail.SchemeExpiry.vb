@@ -8,8 +8,8 @@ Imports System.Runtime.InteropServices
 Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form
 
-#Region "Schme Expiry"
-    Private Sub SchmeExpiry()
+#Region "Scheme Expiry"
+    Private Sub SchemeExpiry()
         Dim mRow As Long
         Dim mCol As String
         Dim mdrECSHRead As SqlDataReader

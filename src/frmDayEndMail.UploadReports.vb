@@ -68,7 +68,7 @@ Partial Public Class frmDayEndMail
                 ' IndexOutOfRangeException in the loop below.
                 ReDim gSendSaleTo(20)
                 lAttachments.Clear()
-                ToExceCustCat()
+                ToExcelCustCat()
                 If File.Exists(mFilename) Then
                     fil = My.Application.Info.DirectoryPath & "\Email_CustCat.txt"
                     ' Creates an empty list file on first use so ReadAllLines never throws
@@ -140,7 +140,7 @@ Partial Public Class frmDayEndMail
                 mFilename = ""
                 ReDim gSendSaleTo(20)
                 lAttachments.Clear()
-                SchmeExpiry()
+                SchemeExpiry()
                 If File.Exists(mFilename) Then
                     fil = My.Application.Info.DirectoryPath & "\Email_ScmExpiry.txt"
                     If Not File.Exists(fil) Then
@@ -251,7 +251,7 @@ Partial Public Class frmDayEndMail
                 mFilename = ""
                 ReDim gSendSaleTo(20)
                 lAttachments.Clear()
-                ToExceZeroStockItem()
+                ToExcelZeroStockItem()
                 If File.Exists(mFilename) Then
                     fil = My.Application.Info.DirectoryPath & "\Email_ZeroStockItems.txt"
                     If Not File.Exists(fil) Then
@@ -282,7 +282,7 @@ Partial Public Class frmDayEndMail
                 mFilename = ""
                 ReDim gSendSaleTo(20)
                 lAttachments.Clear()
-                ToExceLostOfItem()
+                ToExcelLostOfItem()
                 If File.Exists(mFilename) Then
                     fil = My.Application.Info.DirectoryPath & "\Email_LostOfItem.txt"
                     If Not File.Exists(fil) Then
@@ -374,7 +374,7 @@ Partial Public Class frmDayEndMail
                 If gSendSaleTo.Count > 0 Then
                     ' In this branch the recipient list is read before the report is generated,
                     ' the reverse of the other branch's order.
-                    ToExceLostOfItem_VELDENIA()
+                    ToExcelLostOfItem_VELDENIA()
                 End If
                 If File.Exists(mFilename) Then
                     If gSendSaleTo.Count > 0 Then

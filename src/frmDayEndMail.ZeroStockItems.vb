@@ -11,7 +11,7 @@ Imports System.Windows.Forms
 Partial Public Class frmDayEndMail
     Inherits System.Windows.Forms.Form
 
-    Private Sub ToExceZeroStockItem()
+    Private Sub ToExcelZeroStockItem()
         ' This buffer takes up to 200001 rows of 12 slots each. Only columns 0 to 5 are filled.
         Dim objdt(200000, 11) As Object
         Dim Srno As Long
